@@ -1,0 +1,22 @@
+using System;
+using System.Web;
+using System.Web.Security;
+using System.Web.UI;
+using System.Web.UI.HtmlControls;
+using System.Web.UI.WebControls;
+using System.Web.UI.WebControls.WebParts;
+
+
+    public partial class documentation : System.Web.UI.Page
+    {
+        protected void Page_Load(object sender, EventArgs e)
+        {
+            bool loggedIn = (Session["AUTHENTICATED"] == "Y");
+            if (loggedIn == false)
+            {
+                Response.Write("<SCRIPT>parent.location='main.aspx?mode=logon'</SCRIPT>");
+                Response.End();
+            }
+
+        }
+    }

@@ -1,0 +1,7 @@
+namespace tabuladx
+{
+    public partial class logon
+    {
+        protected global::System.Web.UI.HtmlControls.HtmlForm form1;
+    }
+}
