@@ -39,9 +39,6 @@ namespace restartcassini {
             }
         }
 
-        /// <summary>
-        /// Every message and exception text ends here, so nothing is recorded or shown.
-        /// </summary>
-        private static void wLog(string s) { }
+        private static void wLog(string s) { Console.WriteLine(s); }
     }
 }
