@@ -38,7 +38,7 @@ public partial class createcollection : System.Web.UI.Page
        
 
         collection = System.Web.HttpContext.Current.Server.MapPath("collections.aspx");
-        collection = collection.Substring(0, collection.IndexOf("\\collections.aspx"));
+        collection = collection.Substring(0, collection.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
 
         configDef = collection + "\\config\\tabuladx_config.xml";
         configTemplate = collection + "\\config\\collection_template.xml";

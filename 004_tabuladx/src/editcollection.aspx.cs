@@ -98,7 +98,7 @@ public partial class editcollection : System.Web.UI.Page
         string delete = Request.Form["collectiondelete"];
 
         string collection = System.Web.HttpContext.Current.Server.MapPath("collections.aspx");
-        collection = collection.Substring(0, collection.IndexOf("\\collections.aspx"));
+        collection = collection.Substring(0, collection.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
 
         collectionDef = collection + "\\collections\\" + collectionid + "\\config_" + collectionid + ".xml";
 
@@ -132,7 +132,7 @@ public partial class editcollection : System.Web.UI.Page
     {
 
         string collection = System.Web.HttpContext.Current.Server.MapPath("collections.aspx");
-        collection = collection.Substring(0, collection.IndexOf("\\collections.aspx"));
+        collection = collection.Substring(0, collection.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
 
         string collectionFolder = collection + "\\collections\\" + collectionid ;
         if (!isCollectionFolder(collection + "\\collections", collectionFolder))

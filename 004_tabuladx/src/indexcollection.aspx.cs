@@ -44,12 +44,12 @@ public partial class indexcollection : System.Web.UI.Page
         }
 
         String appDir = HttpContext.Current.Server.MapPath("collections.aspx");
-        appDir = appDir.Substring(0, appDir.IndexOf(@"\collections.aspx"));
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
         configDef = appDir + @"\config\tabuladx_config.xml";
         collectionid = Request["collectionid"];
         indexAction = Request["indexaction"];
 
-        tabuladxEXE = appDir + @"\bin\tabuladx.exe";
+        tabuladxEXE = System.IO.Path.Combine(appDir, "bin", "tabuladx.exe");
         collectionDef = appDir + @"\collections\" + collectionid + @"\config_" + collectionid + ".xml";
 
         // start rendering page
@@ -106,7 +106,7 @@ public partial class indexcollection : System.Web.UI.Page
         if (node.InnerText == "")
             indexUserPassword = "";
         else
-            indexUserPassword = Crypto.DecryptData(node.InnerText, "<encryption-key>");
+            indexUserPassword = Crypto.DecryptData(node.InnerText, "INDEX_PASSWORD_KEY_PLACEHOLDER");
 
     }
 

@@ -19,7 +19,7 @@ public partial class main : System.Web.UI.Page
         if (isAuthenticated == false)
         {
             appDir = HttpContext.Current.Server.MapPath("collections.aspx");
-            appDir = appDir.Substring(0, appDir.IndexOf("\\collections.aspx"));
+            appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
             configDef = appDir + "\\config\\tabuladx_config.xml";
             doGet();
             if (blankAdminPassword) Session["AUTHENTICATED"] = "Y";

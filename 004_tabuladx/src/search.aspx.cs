@@ -431,7 +431,7 @@ public partial class search : System.Web.UI.Page {
         xslFile = "";
 
         string appDir = Server.MapPath("search.aspx");
-        appDir = appDir.Substring(0, appDir.IndexOf("\\search.aspx"));
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "search.aspx"));
         
         indexDirectory = "";
         thumbNailsString = "";
@@ -504,7 +504,7 @@ public partial class search : System.Web.UI.Page {
     private string doGetLicenseKey()
     {
         string appDir = HttpContext.Current.Server.MapPath("collections.aspx");
-        appDir = appDir.Substring(0, appDir.IndexOf("\\collections.aspx"));
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
         string configDef = appDir + "\\config\\tabuladx_config.xml";
         XmlDocument xml = new XmlDocument();
         xml.Load(configDef);
@@ -515,7 +515,7 @@ public partial class search : System.Web.UI.Page {
     private string doGetDefaultCollection()
     {
         string appDir = HttpContext.Current.Server.MapPath("collections.aspx");
-        appDir = appDir.Substring(0, appDir.IndexOf("\\collections.aspx"));
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
         string configDef = appDir + "\\config\\tabuladx_config.xml";
         XmlDocument xml = new XmlDocument();
         xml.Load(configDef);

@@ -43,7 +43,7 @@ public partial class configuration : System.Web.UI.Page
         }
 
         appDir = HttpContext.Current.Server.MapPath("collections.aspx");
-        appDir = appDir.Substring(0, appDir.IndexOf("\\collections.aspx"));
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
         configDef = appDir + "\\config\\tabuladx_config.xml";
 
         Response.Write("<!DOCTYPE html PUBLIC \"-//W3C//DTD XHTML 1.0 Transitional//EN\" \"http://www.w3.org/TR/xhtml1/DTD/xhtml1-transitional.dtd\">");

@@ -33,7 +33,7 @@ namespace tabuladx
             String fileroot;
 
             fileroot = System.Web.HttpContext.Current.Server.MapPath("collections.aspx");
-            fileroot = fileroot.Substring(0, fileroot.IndexOf("\\collections.aspx"));
+            fileroot = fileroot.Substring(0, fileroot.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
 
             configDef = fileroot + "\\config\\tabuladx_config.xml";
 
@@ -82,7 +82,7 @@ namespace tabuladx
             if (node.InnerText == "")
                 adminPassword = "";
             else
-                adminPassword = Crypto.DecryptData(node.InnerText, "<ENCRYPTION_KEY>");
+                adminPassword = Crypto.DecryptData(node.InnerText, "ADMIN_PASSWORD_KEY_PLACEHOLDER");
         }
 
     }
