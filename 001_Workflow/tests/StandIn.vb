@@ -1,18 +1,19 @@
 Imports System.Data.SqlClient
 Imports System.IO
 
-' Starts the SQL Server stand-in (stubs/SqlServer, built in Release) with sql/Workflow.sql on a free port.
-Public Class StandIn
+' Starts the SQL Server stand-in (stubs/SqlServer, built in Release) on a free port with a schema script
+' named from the repository root; 001's and 003's tests each derive their fixture from it.
+Public MustInherit Class StandIn
     Implements IDisposable
     Private ReadOnly server As Process
     Public ReadOnly Conn As String
 
-    Sub New()
+    Protected Sub New(ByVal schema As String)
         Dim root As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until Directory.Exists(Path.Combine(root, "stubs"))
-            root = Path.GetDirectoryName(root)
+            root = Path.GetDirectoryName(root.TrimEnd("/"c, "\"c))
         Loop
-        Dim info As New ProcessStartInfo("dotnet", """" & Path.Combine(root, "stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll") & """ 0 """ & Path.Combine(root, "001_Workflow/sql/Workflow.sql") & """")
+        Dim info As New ProcessStartInfo("dotnet", """" & Path.Combine(root, "stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll") & """ 0 """ & Path.Combine(root, schema) & """")
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         server = Process.Start(info)
@@ -20,9 +21,13 @@ Public Class StandIn
         Conn = "Data Source=127.0.0.1," & line.Substring(line.LastIndexOf(":") + 1) & ";User ID=sa;Password=x;Initial Catalog=test"
     End Sub
 
+    Function Cn() As SqlConnection
+        Return New SqlConnection(Conn)
+    End Function
+
     ' Runs one command with values @p0, @p1, ... and returns the first value.
     Function Sql(ByVal text As String, ByVal ParamArray values() As Object) As Object
-        Using c As New SqlConnection(Conn), cmd As New SqlCommand(text, c)
+        Using c As SqlConnection = Cn(), cmd As New SqlCommand(text, c)
             For i As Integer = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next

@@ -6,19 +6,15 @@ Imports Workflow.Roles
 Imports Xunit
 
 Public Class WorkflowTests
-    Implements IClassFixture(Of StandIn)
-    Private ReadOnly db As StandIn
+    Implements IClassFixture(Of WorkflowDb)
+    Private ReadOnly db As WorkflowDb
 
-    Sub New(ByVal db As StandIn)
+    Sub New(ByVal db As WorkflowDb)
         Me.db = db
     End Sub
 
-    Private Function Conn() As SqlConnection
-        Return New SqlConnection(db.Conn)
-    End Function
-
     Private Function NewUser(ByVal name As String, Optional ByVal password As String = "pw") As Integer
-        Call New User(Conn()).Insert(name, password, name & "@x.org")
+        Call New User(db.Cn()).Insert(name, password, name & "@x.org")
         Return db.Sql("SELECT AccountID FROM Accounts WHERE UserName=@p0", name)
     End Function
 
@@ -29,7 +25,7 @@ Public Class WorkflowTests
     <Fact> Sub UserCreateUpdateListRemove()
         Dim id = NewUser("ann")
         Assert.Equal("1A91D62F7CA67399625A4368A6AB5D4A3BAA6073", db.Sql("SELECT Password FROM Accounts WHERE AccountID=@p0", id))
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         u.Update(id, "anna", "anna@x.org")
         Assert.Equal("anna@x.org", u(id).Rows(0)("Email"))
         Assert.Equal(1, u.GetUsers.Select("UserName='anna'").Length)
@@ -41,7 +37,7 @@ Public Class WorkflowTests
     <Fact> Sub LogOnBothOverloads()
         Dim id = NewUser("bob", "secret")
         db.Sql("INSERT INTO AccountProjects (AccountID, ProjectID) VALUES (@p0, 3)", id)
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.True(u.Authenticated("bob", "secret"))
         Assert.True(u.Authenticated("bob", "secret", 3))
     End Sub
@@ -49,7 +45,7 @@ Public Class WorkflowTests
     <Fact> Sub OldPlainPassword()
         Dim id = NewUser("carl")
         db.Sql("UPDATE Accounts SET Password='Old@plain' WHERE AccountID=@p0", id)
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.True(u.Authenticated("carl", "plain"))
         Assert.False(u.Authenticated("carl", "Old@plain"))
         Assert.Equal("Invalid password", u.Message)
@@ -57,15 +53,15 @@ Public Class WorkflowTests
 
     <Fact> Sub WrongPassword()
         NewUser("dora", "right")
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.False(u.Authenticated("dora", "wrong"))
         Assert.Equal("Invalid password", u.Message)
     End Sub
 
     <Fact> Sub InvalidUsername()
         NewUser("eve")
-        Dim u As New User(Conn())
-        Dim v As New User(Conn())
+        Dim u As New User(db.Cn())
+        Dim v As New User(db.Cn())
         Assert.False(u.Authenticated("nobody", "pw"))
         Assert.Equal("Invalid Username", u.Message)
         Assert.False(v.Authenticated("eve", "pw", 99))
@@ -73,15 +69,15 @@ Public Class WorkflowTests
     End Sub
 
     <Fact> Sub MissingAccountGivesNothing()
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.Null(u(-1))
-        Assert.Null(New Userproperty(Conn()).GetValue(-1, "Theme"))
+        Assert.Null(New Userproperty(db.Cn()).GetValue(-1, "Theme"))
     End Sub
 
     <Fact> Sub UserIdAndSubjectId()
         Dim id = NewUser("fay")
         db.Sql("INSERT INTO AccountSubjects (AccountID, ID_Subject, ID_Course, ID_Project) VALUES (@p0, 42, 1, 1)", id)
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.Equal(id, u.GetUserId("fay"))
         Assert.Equal(42, u.GetUserSubjectById("fay"))
     End Sub
@@ -94,7 +90,7 @@ Public Class WorkflowTests
         db.Sql("INSERT INTO themes (Theme, Id_project, Id_course, Id_subject) VALUES ('Algebra', 5, @p0, @p1)", c, s)
         db.Sql("INSERT INTO themes (Theme, Id_project, Id_course, Id_subject) VALUES ('Verbs', 6, 0, 0)")
         db.Sql("INSERT INTO SubTopics (SubTopic, TopicId) VALUES ('Sets', 8), ('Atoms', 9)")
-        Dim u As New User(Conn())
+        Dim u As New User(db.Cn())
         Assert.Equal("Maths", u.GetUserSubject("gil", c).Rows(0)("subject"))
         Assert.Equal("Senior", u.GetCoursesByProject(5).Rows(0)("Course"))
         Assert.Equal("Maths", u.GetUserSubjectsByProject("gil", 5, c).Rows(0)("subject"))
@@ -117,7 +113,7 @@ Public Class WorkflowTests
         Dim cookie As New HttpCookie("Project", p)
         HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(Nothing))
         HttpContext.Current.Request.Cookies.Add(cookie)
-        Dim st As New Settings(Conn())
+        Dim st As New Settings(db.Cn())
         Assert.Equal("web1", st(p).Rows(0)("Name"))
         Assert.Equal("Delta", st.GetListProjects.Rows(0)("Name"))
         Assert.Equal("Delta", st.GetProjectById)
@@ -129,7 +125,7 @@ Public Class WorkflowTests
 
     <Fact> Sub UserProperties()
         Dim id = NewUser("ida")
-        Dim p As New Userproperty(Conn())
+        Dim p As New Userproperty(db.Cn())
         p.Insert(id, "Theme", "Blue")
         p.Insert(id, "Lang", "ga")
         p.Update(id, "Theme", "Red")
@@ -139,5 +135,13 @@ Public Class WorkflowTests
         Assert.Equal("ga", p.GetValue(id, "Lang").Rows(0)("Value"))
         p.Remove(id)
         Assert.Null(p.GetValue(id, "Lang"))
+    End Sub
+End Class
+
+' The stand-in with this library's schema.
+Public Class WorkflowDb
+    Inherits StandIn
+    Sub New()
+        MyBase.New("001_Workflow/sql/Workflow.sql")
     End Sub
 End Class

@@ -4,21 +4,21 @@ Imports ScoilHelper.QuizHelper
 Imports Xunit
 
 Public Class ScoilHelperTests
-    Implements IClassFixture(Of StandIn)
-    Private ReadOnly db As StandIn
+    Implements IClassFixture(Of ScoilHelperDb)
+    Private ReadOnly db As ScoilHelperDb
     Private Const NewId As String = "; SELECT SCOPE_IDENTITY()"
 
-    Public Sub New(ByVal db As StandIn)
+    Public Sub New(ByVal db As ScoilHelperDb)
         Me.db = db
     End Sub
 
     Private Function AddJob(ByVal title As String, ByVal description As String, ByVal location As String) As Integer
-        Return db.Exec("INSERT INTO dev_jobs (Title, Description, location) VALUES (@p0, @p1, @p2)" & NewId, title, description, location)
+        Return db.Sql("INSERT INTO dev_jobs (Title, Description, location) VALUES (@p0, @p1, @p2)" & NewId, title, description, location)
     End Function
 
     <Fact>
     Public Sub Article_InsertListUpdateRead()
-        Dim topic As Integer = db.Exec("INSERT INTO dev_topics (Topic) VALUES ('History')" & NewId)
+        Dim topic As Integer = db.Sql("INSERT INTO dev_topics (Topic) VALUES ('History')" & NewId)
         Dim art As New Article(db.Cn())
         art.Insert("Body 1", 5, topic, "Title 1")
         Dim byTopic As DataTable = art(topic)
@@ -33,9 +33,9 @@ Public Class ScoilHelperTests
     <Fact>
     Public Sub Forums_SevenNewestApprovedPosts()
         For i As Integer = 1 To 8
-            db.Exec("INSERT INTO forums_Posts (Subject, PostAuthor, PostDate, Isapproved) VALUES (@p0, 'ann', @p1, 1)", "Post " & i, New Date(2020, 1, i))
+            db.Sql("INSERT INTO forums_Posts (Subject, PostAuthor, PostDate, Isapproved) VALUES (@p0, 'ann', @p1, 1)", "Post " & i, New Date(2020, 1, i))
         Next
-        db.Exec("INSERT INTO forums_Posts (Subject, PostAuthor, PostDate, Isapproved) VALUES ('Hidden', 'bob', @p0, 0)", New Date(2021, 1, 1))
+        db.Sql("INSERT INTO forums_Posts (Subject, PostAuthor, PostDate, Isapproved) VALUES ('Hidden', 'bob', @p0, 0)", New Date(2021, 1, 1))
         Dim forums As New Forums(db.Cn())
         Dim posts As DataTable = forums.GetPosts
         Assert.Equal(7, posts.Rows.Count)
@@ -45,9 +45,9 @@ Public Class ScoilHelperTests
 
     <Fact>
     Public Sub Links_LinksAndTopicsWithArticleCounts()
-        db.Exec("INSERT INTO dev_links (Title, Url) VALUES ('Scoil', 'http://scoil.example')")
-        Dim empty As Integer = db.Exec("INSERT INTO dev_topics (Topic) VALUES ('Empty')" & NewId)
-        Dim two As Integer = db.Exec("INSERT INTO dev_topics (Topic) VALUES ('Two')" & NewId)
+        db.Sql("INSERT INTO dev_links (Title, Url) VALUES ('Scoil', 'http://scoil.example')")
+        Dim empty As Integer = db.Sql("INSERT INTO dev_topics (Topic) VALUES ('Empty')" & NewId)
+        Dim two As Integer = db.Sql("INSERT INTO dev_topics (Topic) VALUES ('Two')" & NewId)
         Dim art As New Article(db.Cn())
         art.Insert("a", 1, two, "A")
         art.Insert("b", 1, two, "B")
@@ -68,12 +68,12 @@ Public Class ScoilHelperTests
 
     <Fact>
     Public Sub Poll_ActivePollVotesTotalsAndInsert()
-        Dim active As Integer = db.Exec("INSERT INTO dev_poll (poll_question, poll_active) VALUES ('Best day?', 1)" & NewId)
-        Dim old As Integer = db.Exec("INSERT INTO dev_poll (poll_question, poll_active) VALUES ('Old', 0)" & NewId)
+        Dim active As Integer = db.Sql("INSERT INTO dev_poll (poll_question, poll_active) VALUES ('Best day?', 1)" & NewId)
+        Dim old As Integer = db.Sql("INSERT INTO dev_poll (poll_question, poll_active) VALUES ('Old', 0)" & NewId)
         Const Answer As String = "INSERT INTO dev_poll_answers (id_poll, choice, vote) VALUES (@p0, @p1, @p2)" & NewId
-        Dim sat As Integer = db.Exec(Answer, active, "Sat", 0)
-        Dim sun As Integer = db.Exec(Answer, active, "Sun", 0)
-        db.Exec(Answer, old, "Never", 4)
+        Dim sat As Integer = db.Sql(Answer, active, "Sat", 0)
+        Dim sun As Integer = db.Sql(Answer, active, "Sun", 0)
+        db.Sql(Answer, old, "Never", 4)
         Dim poll As New Poll(db.Cn())
         poll.Vote(sat)
         Assert.Equal(2, CInt(poll.Survey(sun, "Sun", 9, 2)))
@@ -89,7 +89,7 @@ Public Class ScoilHelperTests
         cn.Close()
         Assert.Equal("Sat=1 Sun=2 ", totals)
         poll.Insert("Poll body", 77)
-        Assert.Equal("Poll body", db.Exec("SELECT Body FROM dev_articles WHERE Author = 77"))
+        Assert.Equal("Poll body", db.Sql("SELECT Body FROM dev_articles WHERE Author = 77"))
         Call New Mail(db.Cn()).Insert("Poll", "poll@example.com", "via mail")
         Assert.Single(poll.GetList.Select("Name='Poll'"))
     End Sub
@@ -97,7 +97,7 @@ Public Class ScoilHelperTests
     <Fact>
     Public Sub JobsAndBooks_SearchByIdListUpdate()
         Dim job As Integer = AddJob("Cook", "kitchen porter wanted", "Cork")
-        Dim book As Integer = db.Exec("INSERT INTO dev_books (Title, Description) VALUES ('Dubliners', 'stories')" & NewId)
+        Dim book As Integer = db.Sql("INSERT INTO dev_books (Title, Description) VALUES ('Dubliners', 'stories')" & NewId)
         Dim jobs As New Jobs(db.Cn())
         Assert.Equal(job, CInt(jobs("porter").Rows(0)("IdJob")))
         jobs.Update(job, "kitchen chef wanted", "Chef")
@@ -146,7 +146,7 @@ Public Class ScoilHelperTests
         Assert.Equal("Shannon|Liffey", answers.Rows(0)("Answer") & "|" & answers.Rows(1)("Answer"))
         Assert.Equal(100, CInt(quiz.GetScores(id).Rows(0)("Score")))
         Assert.Single(quiz.GetList.Select("IdQuiz=" & id))
-        db.Exec("INSERT INTO dev_archives (sessionId, IdQuiz, IdQuestion, IdAnswer) VALUES (4242, @p0, 1, 1)", id)
+        db.Sql("INSERT INTO dev_archives (sessionId, IdQuiz, IdQuestion, IdAnswer) VALUES (4242, @p0, 1, 1)", id)
         Assert.Equal(id, CInt(quiz.GetQuiz(4242).Rows(0)("IdQuiz")))
         Assert.NotNull(quiz.GetQuestions(id))
         quiz.Delete(id)
@@ -154,5 +154,13 @@ Public Class ScoilHelperTests
         Assert.Null(quiz.GetQuestionById(id, 1))
         Assert.Null(quiz.GetAnswers(id, 1))
         Assert.Null(quiz.GetScores(id))
+    End Sub
+End Class
+
+' The stand-in with this library's schema.
+Public Class ScoilHelperDb
+    Inherits StandIn
+    Sub New()
+        MyBase.New("003_ScoilHelper/sql/ScoilHelper.sql")
     End Sub
 End Class
