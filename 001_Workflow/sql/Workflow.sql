@@ -57,7 +57,7 @@ GO
 CREATE PROCEDURE Settings_GetListServers @ProjectId int AS
 SELECT ServerID, Name, Url FROM Servers WHERE ProjectID = @ProjectId ORDER BY Name
 GO
-CREATE PROCEDURE Settings_GetProjectById @ProjectID int, @Username nvarchar(50) = NULL AS
+CREATE PROCEDURE Settings_GetProjectById @ProjectID int = NULL, @Username nvarchar(50) = NULL AS
 SELECT p.ProjectID, p.Name, p.Name AS Project FROM Projects p
 WHERE p.ProjectID = @ProjectID AND (@Username IS NULL OR p.ProjectID IN
 (SELECT ap.ProjectID FROM AccountProjects ap JOIN Accounts a ON a.AccountID = ap.AccountID WHERE a.UserName = @Username))

@@ -121,6 +121,8 @@ Public Class WorkflowTests
         Assert.Null(st.GetProjectById(p, "eve"))
         Assert.Equal("Intro", st.GetListtoApprove.Rows(0)("Title"))
         Assert.Equal("Hello", st.GetSectionById(pg, sec))
+        HttpContext.Current.Request.Cookies.Remove("Project")
+        Assert.Null(st.GetProjectById)
     End Sub
 
     <Fact> Sub UserProperties()
