@@ -5,6 +5,7 @@
 set -e
 HOST=$(cd "$(dirname "$0")" && pwd)
 export PORT="$1" SITE_DIR="${2:-$(mktemp -d)/site}" RUN_DIR="${3:-$(mktemp -d)}"
+[ -n "$2" ] || chmod 755 "$(dirname "$SITE_DIR")"   # mktemp's folder is its owner's alone; the workers must pass through it
 [ -d "$SITE_DIR" ] || { mkdir -p "$SITE_DIR" && cp -r "$HOST/../src/." "$SITE_DIR"; }
 mkdir -p "$RUN_DIR"
 chown -R www-data: "$SITE_DIR" "$RUN_DIR"
