@@ -84,7 +84,7 @@ namespace tabuladx
                         using (var pdf = PdfDocument.Open(file))
                         {
                             var pages = pdf.GetPages().ToList();
-                            doc.Add(new Field("contents", string.Join("\n", pages.Select(p => p.Text)), Field.Index.TOKENIZED));
+                            doc.Add(new Field("contents", search.stripSpecialXMLCharacters(string.Join("\n", pages.Select(p => p.Text))), Field.Index.TOKENIZED));
                             doc.Add(new Field("pages", pages.Count.ToString(), Field.Index.UN_TOKENIZED));
                             if (Get("indexdocinfo") == "true")
                             {
@@ -114,8 +114,8 @@ namespace tabuladx
                         }
                     }
                     else
-                        doc.Add(new Field("contents", File.ReadAllText(file), Field.Index.TOKENIZED));
-                    doc.Add(new Field("title", title, Field.Index.UN_TOKENIZED));
+                        doc.Add(new Field("contents", search.stripSpecialXMLCharacters(File.ReadAllText(file)), Field.Index.TOKENIZED));
+                    doc.Add(new Field("title", search.stripSpecialXMLCharacters(title), Field.Index.UN_TOKENIZED));
                     doc.Add(new Field("thumbnailpath", thumbnail, Field.Index.UN_TOKENIZED));
                     writer.AddDocument(doc);
                     count++;
@@ -132,7 +132,7 @@ namespace tabuladx
 
         static void Add(Document doc, string name, string value)
         {
-            if (!string.IsNullOrEmpty(value)) doc.Add(new Field(name, value, Field.Index.TOKENIZED));
+            if (!string.IsNullOrEmpty(value)) doc.Add(new Field(name, search.stripSpecialXMLCharacters(value), Field.Index.TOKENIZED));
         }
 
         static string Get(string name)

@@ -23,7 +23,7 @@ public class IndexerTests
         Directory.CreateDirectory(docs + "/sub");
         Pdf(docs + "/a.pdf", "alpha bravo charlie", "Alpha Doc", 3);
         Pdf(docs + "/sub/b.pdf", "bravo delta", "Bravo Doc", 12);
-        File.WriteAllText(docs + "/c.txt", "charlie echo foxtrot golf hotel india juliet kilo lima mike november oscar");
+        File.WriteAllText(docs + "/c.txt", "charlie & echo <foxtrot> \"golf\" hotel india juliet kilo lima mike november oscar");
         File.WriteAllText(docs + "/d.doc", "alpha bravo charlie");
         await site.Client.GetStringAsync(site.BaseUrl + "logon.aspx");
         string page = await site.Client.GetStringAsync(site.BaseUrl + "createcollection.aspx");

@@ -32,7 +32,7 @@ public class SearchTests
         Assert.Equal("x", r.Element("search").Element("add_tag").Value);
         Assert.All(r.Descendants("highlight"), h => Assert.Equal("charlie", h.Element("B").Value));
         var titles = r.Descendants("title").Select(t => t.Value).OrderBy(t => t).ToArray();
-        Assert.Equal(new[] { "Alpha Doc", "charlie echo foxtrot golf hotel india juliet kilo " }, titles);
+        Assert.Equal(new[] { "Alpha Doc", "charlie  echo foxtrot golf hotel india juliet kilo" }, titles);
         Assert.Contains(r.Descendants("pages"), p => p.Value == "3");
     }
 
