@@ -28,6 +28,8 @@ Public Class WorkflowTests
         Dim u As New User(db.Cn())
         u.Update(id, "anna", "anna@x.org")
         Assert.Equal("anna@x.org", u(id).Rows(0)("Email"))
+        Dim failed = Assert.ThrowsAny(Of SqlException)(Sub() u.Update(id, Nothing, "anna@x.org"))
+        Assert.Equal(failed.Message, u.Message)
         Assert.Equal(1, u.GetUsers.Select("UserName='anna'").Length)
         Assert.True(u.Exist(id))
         u.Remove(id)
@@ -49,6 +51,9 @@ Public Class WorkflowTests
         Assert.True(u.Authenticated("carl", "plain"))
         Assert.False(u.Authenticated("carl", "Old@plain"))
         Assert.Equal("Invalid password", u.Message)
+        db.Sql("UPDATE Accounts SET Password='Old@pa@ss' WHERE AccountID=@p0", NewUser("cora"))
+        Assert.True(u.Authenticated("cora", "pa@ss"))
+        Assert.False(u.Authenticated("cora", "pa"))
     End Sub
 
     <Fact> Sub WrongPassword()

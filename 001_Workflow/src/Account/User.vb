@@ -45,7 +45,8 @@ Public Class User
              prms(2), _
              prms(3))
         Catch ex As Exception
-            Dim lastError As Exception = ex
+            m_ErrorMsg = ex.Message
+            Throw
         Finally
             m_Connection.Close()
         End Try
@@ -259,7 +260,7 @@ Public Class User
             If reader.Read Then
                 Dim UserPassword As String = reader("Password")
                 If UserPassword.IndexOf("Old@") > -1 Then
-                    Dim resultSplit = UserPassword.Split(New [Char]() {"@"c})
+                    Dim resultSplit = UserPassword.Split(New [Char]() {"@"c}, 2)
                     If resultSplit(1) = password Then
                         blnReturnValue = True
                     Else
@@ -296,7 +297,7 @@ Public Class User
             If reader.Read Then
                 Dim UserPassword As String = reader("Password")
                 If UserPassword.IndexOf("Old@") > -1 Then
-                    Dim resultSplit = UserPassword.Split(New [Char]() {"@"c})
+                    Dim resultSplit = UserPassword.Split(New [Char]() {"@"c}, 2)
                     If resultSplit(1) = password Then
                         blnReturnValue = True
                     Else

@@ -84,7 +84,7 @@ Public Class Userproperty
                 Return Nothing
             End If
         Catch
-            Return Nothing
+            Throw
         Finally
             m_Connection.Close()
         End Try
