@@ -41,7 +41,8 @@ GO
 CREATE TABLE ixvadex_admin.dev_poll (
     id_poll int IDENTITY(1,1) PRIMARY KEY,
     poll_question nvarchar(255) NULL,
-    poll_active bit NOT NULL DEFAULT (0)
+    poll_active bit NOT NULL DEFAULT (0),
+    Author int NULL
 )
 GO
 CREATE TABLE ixvadex_admin.dev_poll_answers (
@@ -63,6 +64,7 @@ CREATE TABLE ixvadex_admin.dev_books (
     Id_Book int IDENTITY(1,1) PRIMARY KEY,
     Title nvarchar(200) NULL,
     Description ntext NULL,
+    location nvarchar(100) NULL,
     created datetime NOT NULL DEFAULT (GETDATE())
 )
 GO
@@ -131,6 +133,10 @@ CREATE PROCEDURE ixvadex_admin.dev_poll_Vote @Vote int
 AS
 UPDATE ixvadex_admin.dev_poll_answers SET vote = vote + 1 WHERE id_choice = @Vote
 GO
+CREATE PROCEDURE ixvadex_admin.dev_poll_Insert @Body nvarchar(255), @Author int
+AS
+INSERT INTO ixvadex_admin.dev_poll (poll_question, Author) VALUES (@Body, @Author)
+GO
 -- Adds @NbVote votes to answer @Vote; @SurveyDone is that answer's new total.
 CREATE PROCEDURE ixvadex_admin.dev_survey_Vote @Vote int, @Choice nvarchar(255), @UserId int, @SurveyDone bigint OUTPUT, @NbVote int
 AS
@@ -142,6 +148,10 @@ GO
 CREATE PROCEDURE ixvadex_admin.dev_Jobs_Update @Description ntext, @Title nvarchar(200), @IdJob int
 AS
 UPDATE ixvadex_admin.dev_jobs SET Description = @Description, Title = @Title WHERE IdJob = @IdJob
+GO
+CREATE PROCEDURE ixvadex_admin.dev_Books_Update @Description ntext, @Title nvarchar(200), @IdJob int
+AS
+UPDATE ixvadex_admin.dev_books SET Description = @Description, Title = @Title WHERE Id_Book = @IdJob
 GO
 CREATE PROCEDURE ixvadex_admin.quiz_delete @IdQuiz int
 AS

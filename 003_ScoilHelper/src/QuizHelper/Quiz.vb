@@ -41,9 +41,13 @@ Public Class Quiz
             ' questions gives 0. The fallback 1 below is reached only if no row comes back.
             Dim dr As SqlDataReader = SqlHelper.ExecuteReader(m_Connection, CommandType.Text, "Select count(IdQuestion) as NbQuest from Quiz_questions where IdQuiz=@IdQuiz", _
                                                               New SqlParameter("@IdQuiz", IdQuiz))
-            If dr.Read Then
-                Return dr("NbQuest")   'the first qst ind starts from 1
-            End If
+            Try
+                If dr.Read Then
+                    Return dr("NbQuest")   'the first qst ind starts from 1
+                End If
+            Finally
+                dr.Close()
+            End Try
             Return 1
         End Get
         
@@ -73,9 +77,9 @@ Public Class Quiz
     Public ReadOnly Property GetQuestions(ByVal QuizId As Integer)
         Get
             Try
-                ' Returns every archived row, ordered by sessionId. The result is Nothing when
-                ' there are none.
-                Dim ds As DataSet = SqlHelper.ExecuteDataset(m_Connection, CommandType.Text, "Select * from ixvadex_admin.dev_archives order by sessionId")
+                ' Returns the quiz's archived rows, ordered by sessionId. The result is Nothing
+                ' when there are none.
+                Dim ds As DataSet = SqlHelper.ExecuteDataset(m_Connection, CommandType.Text, "Select * from ixvadex_admin.dev_archives where IdQuiz=@QuizId order by sessionId", New SqlParameter("@QuizId", QuizId))
                 If ds.Tables(0).Rows.Count > 0 Then
                     Return ds.Tables(0)
                 Else
@@ -187,13 +191,12 @@ Public Class Quiz
         Param(6) = New SqlClient.SqlParameter("@QuizId", QuizId)
         Try
             SqlHelper.ExecuteNonQuery(m_Connection, CommandType.StoredProcedure, "quiz_insert", Param)
+            ' The BigInt id is turned into text and then implicitly into Integer, so an id above
+            ' 2147483647 overflows here.
+            InsertQuiz = Param(4).Value.ToString
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
-            ' This runs in Finally, so it executes even after a failure. The BigInt id is turned
-            ' into text and then implicitly into Integer, so an id above 2147483647 overflows
-            ' here.
-            InsertQuiz = Param(4).Value.ToString
             m_Connection.Close()
         End Try
         

@@ -24,7 +24,7 @@ Public Class Poll
     Public ReadOnly Property GetList()
         Get
             Try
-                Dim ds As DataSet = SqlHelper.ExecuteDataset(m_Connection, CommandType.Text, "Select * from dev_mail order by Id_Mail")
+                Dim ds As DataSet = SqlHelper.ExecuteDataset(m_Connection, CommandType.Text, "Select * from dev_poll order by id_poll")
                 If ds.Tables(0).Rows.Count > 0 Then
                     Return ds.Tables(0)
                 End If
@@ -61,10 +61,10 @@ Public Class Poll
 
     Public Function GetTotalVotes() As Integer
         Try
-            ' Sums vote over every row of dev_poll_answers, not only the active poll. On an empty
-            ' table SUM yields NULL, and CInt of DBNull throws.
-            Dim dr As SqlDataReader = SqlHelper.ExecuteReader(m_Connection, CommandType.Text, "SELECT SUM(vote) AS totVotes " & _
-            " FROM  dev_poll_answers")
+            ' Sums vote over the answers of active polls only. ISNULL turns the NULL sum of no
+            ' such answers into 0.
+            Dim dr As SqlDataReader = SqlHelper.ExecuteReader(m_Connection, CommandType.Text, "SELECT ISNULL(SUM(dev_poll_answers.vote), 0) AS totVotes " & _
+            " FROM  dev_poll INNER JOIN  dev_poll_answers ON dev_poll.id_poll = dev_poll_answers.id_poll WHERE (dev_poll.poll_active = 1)")
 
             If dr.Read Then
                 ' The alias is totVotes, yet the lookup works because SqlDataReader falls back to
@@ -80,8 +80,8 @@ Public Class Poll
     End Function
 
     ''' <summary>
-    ''' The Finally here does not close the connection, so the returned open reader holds it. The
-    ''' caller must read the reader and close it.
+    ''' A returned open reader holds the connection: the caller must read it and close it. When
+    ''' no active poll has answers, or the query fails, the connection is closed here.
     ''' </summary>
     Public ReadOnly Property GetTotalByChoice()
         Get
@@ -91,7 +91,10 @@ Public Class Poll
                 If dr.HasRows Then
                     Return dr
                 End If
+                dr.Close()
+                m_Connection.Close()
             Catch ex As Exception
+                m_Connection.Close()
                 Throw New Exception(ex.Message)
             Finally
 
@@ -106,7 +109,7 @@ Public Class Poll
         Param(0) = New SqlClient.SqlParameter("@Body", Body)
         Param(1) = New SqlClient.SqlParameter("@Author", Author)
         Try
-            SqlHelper.ExecuteNonQuery(m_Connection, CommandType.StoredProcedure, "dev_article_Insert", Param)
+            SqlHelper.ExecuteNonQuery(m_Connection, CommandType.StoredProcedure, "dev_poll_Insert", Param)
 
         Catch ex As Exception
             Throw New Exception(ex.Message)

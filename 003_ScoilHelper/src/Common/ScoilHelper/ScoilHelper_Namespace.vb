@@ -146,7 +146,7 @@ Public Class Books
     Default Public ReadOnly Property GetBooks(ByVal keywords As String, Optional location As String = "")
         Get
             Dim m_DataSet As DataSet
-            Dim SQL As String = "Select * from ixvadex_admin.dev_jobs Where "
+            Dim SQL As String = "Select * from ixvadex_admin.dev_books Where "
             Dim arrayWords() As String
             Dim params As New List(Of SqlClient.SqlParameter)
             ' create an array using the <space> to separate each word.
@@ -235,7 +235,7 @@ Public Class Books
         myParams(3) = New SqlClient.SqlParameter("@Title", Title)
         myParams(4) = New SqlClient.SqlParameter("@IdJob", IdJob)
         Try
-            DAL.SqlHelper.ExecuteNonQuery(m_Connection, CommandType.StoredProcedure, "ixvadex_admin.dev_Jobs_Update", myParams)
+            DAL.SqlHelper.ExecuteNonQuery(m_Connection, CommandType.StoredProcedure, "ixvadex_admin.dev_Books_Update", myParams)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
