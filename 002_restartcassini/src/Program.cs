@@ -36,6 +36,7 @@ namespace restartcassini {
                 scCassini.WaitForStatus(ServiceControllerStatus.Running, tsTimeout);
             } catch (Exception e) {
                 wLog(e.Message);
+                Environment.ExitCode = 1;
             }
         }
 

@@ -7,13 +7,13 @@ public class RestartTests {
     const string Name = "Ultidev Cassini Web Server for ASP.Net 2.0";
 
     // Runs the built program as users do, with SERVICES_DIR set to a new folder; returns what it printed.
-    static string Run(string dir) {
+    static string Run(string dir, int exitCode = 0) {
         var psi = new ProcessStartInfo("dotnet", Path.Combine(AppContext.BaseDirectory, "restartcassini.dll")) { RedirectStandardOutput = true };
         psi.Environment["SERVICES_DIR"] = dir;
         using var p = Process.Start(psi);
         string output = p.StandardOutput.ReadToEnd();
         p.WaitForExit();
-        Assert.Equal(0, p.ExitCode);
+        Assert.Equal(exitCode, p.ExitCode);
         return output;
     }
 
@@ -39,6 +39,6 @@ public class RestartTests {
 
     [Fact]
     public void UnknownServiceIsReported() {
-        Assert.Contains("Cannot open " + Name, Run(Service(null)));
+        Assert.Contains("Cannot open " + Name, Run(Service(null), 1));
     }
 }
