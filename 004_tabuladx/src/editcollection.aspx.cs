@@ -21,31 +21,31 @@ using SearchBlackBox.Luca.Documents;
 public partial class editcollection : System.Web.UI.Page
 {
 
-    public static string     collectionName ="";
-    public static string     collectionid ="";
-    public static string     folderPaths = "";
-    public static string     collectionDescription = "";
-    public static string     filePattern = "";
-    public static string     indexFolder = "";
-    public static string     indexBatchSize = "";
-    public static string     alwaysOptimize = "";
-    public static string     checkDeleted = "";
-    public static string     resultsPerPage = "";
-    public static string     XSLFile = "";
-    public static string     thumbnails = "";
-    public static string     thumbnailFolder = "";
-    public static string     indexLogging = "";
-    public static string     indexLogFile = "";
-    public static string     sortOrder = "";
-    public static string     sortType = "";
-    public static string     sortAsc = "";
-    public static string     indexDocInfo = "";
-    public static string     indexBookmarks = "";
-    public static string     indexXMP = "";
-    public static string     indexAnnotations = "";
-    public static string     XMPFields = "";
+    public string     collectionName ="";
+    public string     collectionid ="";
+    public string     folderPaths = "";
+    public string     collectionDescription = "";
+    public string     filePattern = "";
+    public string     indexFolder = "";
+    public string     indexBatchSize = "";
+    public string     alwaysOptimize = "";
+    public string     checkDeleted = "";
+    public string     resultsPerPage = "";
+    public string     XSLFile = "";
+    public string     thumbnails = "";
+    public string     thumbnailFolder = "";
+    public string     indexLogging = "";
+    public string     indexLogFile = "";
+    public string     sortOrder = "";
+    public string     sortType = "";
+    public string     sortAsc = "";
+    public string     indexDocInfo = "";
+    public string     indexBookmarks = "";
+    public string     indexXMP = "";
+    public string     indexAnnotations = "";
+    public string     XMPFields = "";
 
-    public static string collectionDef = "";
+    public string collectionDef = "";
     public static bool debug = false;
 
     protected void Page_Load(object sender, EventArgs e)
@@ -140,7 +140,7 @@ public partial class editcollection : System.Web.UI.Page
         System.IO.Directory.Delete(collectionFolder, true);
     }
 
-    private static bool isCollectionFolder(string collectionsFolder, string folder)
+    internal static bool isCollectionFolder(string collectionsFolder, string folder)
     {
         try
         {
@@ -188,15 +188,15 @@ public partial class editcollection : System.Web.UI.Page
         String[] folderList = folderPaths.Split(';');
         for (int folderIndex = 0; folderIndex < folderList.Length; folderIndex++) 
             if (! Directory.Exists(folderList[folderIndex]))
-                Response.Write("<script>alert('Cannot Access " + folderList[folderIndex].Replace("\\","\\\\") + "\\r\\n\\r\\nIf the folder is a network folder you are advised to install Tabula DX under IIS as described in section 2.7 of the reference guide to enable access to secured resources. You may need to configure the IIS application to run as a suitably privileged user. ');</script>");
+                Response.Write("<script>alert('Cannot Access " + HttpUtility.JavaScriptStringEncode(folderList[folderIndex]) + "\\r\\n\\r\\nIf the folder is a network folder you are advised to install Tabula DX under IIS as described in section 2.7 of the reference guide to enable access to secured resources. You may need to configure the IIS application to run as a suitably privileged user. ');</script>");
         if (!Directory.Exists(indexFolder))
         {
-            Response.Write("<script>alert('Index Folder " + indexFolder.Replace("\\", "\\\\") +" Does Not Exist');</script>");
+            Response.Write("<script>alert('Index Folder " + HttpUtility.JavaScriptStringEncode(indexFolder) +" Does Not Exist');</script>");
             return false;
         }
         if (!Directory.Exists(thumbnailFolder))
         {
-            Response.Write("<script>alert('Thumbnail Folder " + thumbnailFolder.Replace("\\", "\\\\") + " Does Not Exist');</script>");
+            Response.Write("<script>alert('Thumbnail Folder " + HttpUtility.JavaScriptStringEncode(thumbnailFolder) + " Does Not Exist');</script>");
             return false;
         }
 
@@ -358,7 +358,7 @@ public partial class editcollection : System.Web.UI.Page
         return true;
     }
 
-    private static void getConfig()
+    private void getConfig()
     {
         XmlDocument xmlDoc = new XmlDocument();
         xmlDoc.Load(collectionDef);

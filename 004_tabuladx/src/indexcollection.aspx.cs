@@ -51,6 +51,11 @@ public partial class indexcollection : System.Web.UI.Page
 
         tabuladxEXE = System.IO.Path.Combine(appDir, "bin", "tabuladx.exe");
         collectionDef = appDir + @"\collections\" + collectionid + @"\config_" + collectionid + ".xml";
+        if (!editcollection.isCollectionFolder(appDir + @"\collections", appDir + @"\collections\" + collectionid))
+        {
+            Response.Write("<script>alert(\"Collection Not Found\"); parent.location=\"main.aspx?mode=collections\";</script>");
+            Response.End();
+        }
 
         // start rendering page
 
@@ -227,6 +232,7 @@ public partial class indexcollection : System.Web.UI.Page
         catch (Exception)
         {
             Response.Write("<SCRIPT>alert(\"Invalid Date.  Cannot save schedule.\");</script>");
+            st.Dispose();
             return;
         }
 
@@ -247,6 +253,7 @@ public partial class indexcollection : System.Web.UI.Page
             catch (Exception)
             {
                 Response.Write("<SCRIPT>alert(\"Invalid Date.  Cannot save schedule.\");</script>");
+                st.Dispose();
                 return;
             }
 
@@ -324,6 +331,7 @@ public partial class indexcollection : System.Web.UI.Page
             t.Save();
             Response.Write("<script>alert('Schedule Updated');</script>");
             t.Close();
+            st.Dispose();
 
         }
     }

@@ -45,8 +45,8 @@ public partial class render : System.Web.UI.Page
             {
                 Response.Clear();
                 HttpContext.Current.Response.ContentType = "text/html";
-                Response.Write("Could not render " + Request["img"]);
-                Response.Write("<BR>Error : " + ex.Message);
+                Response.Write("Could not render " + HttpUtility.HtmlEncode(Request["img"]));
+                Response.Write("<BR>Error : " + HttpUtility.HtmlEncode(ex.Message));
                 Response.End();
             }
         }
@@ -60,8 +60,8 @@ public partial class render : System.Web.UI.Page
             {
                 Response.Clear();
                 HttpContext.Current.Response.ContentType = "text/html";
-                Response.Write("Could not render " + Request["doc"]);
-                Response.Write("<BR>Error : " + ex.Message);
+                Response.Write("Could not render " + HttpUtility.HtmlEncode(Request["doc"]));
+                Response.Write("<BR>Error : " + HttpUtility.HtmlEncode(ex.Message));
                 Response.End();
             }
         }
@@ -75,8 +75,8 @@ public partial class render : System.Web.UI.Page
             {
                 Response.Clear();
                 HttpContext.Current.Response.ContentType = "text/html";
-                Response.Write("Could not render " + Request["txt"]);
-                Response.Write("<BR>Error : " + ex.Message);
+                Response.Write("Could not render " + HttpUtility.HtmlEncode(Request["txt"]));
+                Response.Write("<BR>Error : " + HttpUtility.HtmlEncode(ex.Message));
                 Response.End();
             }
         }
@@ -89,6 +89,7 @@ public partial class render : System.Web.UI.Page
     public static void renderTxt(String txtdoc)
     {
 
+        if (!isCollectionPath(txtdoc, "lastlogfile")) throw new ArgumentException("Not a log of any collection");
         HttpContext.Current.Response.ContentType = "text/plain";
         HttpContext.Current.Response.WriteFile(txtdoc);
     }
@@ -96,6 +97,7 @@ public partial class render : System.Web.UI.Page
     public static void renderDoc(String doc)
     {
 
+        if (!isCollectionPath(doc, "folderpaths")) throw new ArgumentException("Not in a folder of any collection");
         HttpContext.Current.Response.ContentType = "Application/pdf";
 
         HttpContext.Current.Response.WriteFile(doc);
@@ -104,23 +106,23 @@ public partial class render : System.Web.UI.Page
 
     public static void renderImage(String img)
     {
-
+        if (!isCollectionPath(img, "thumbnailfolder")) throw new ArgumentException("Not in a thumbnail folder of any collection");
         if (resizeThumbnails)
         {
             int maxNewHeight;
             int imgWidth;
             int imgHeight;
-            System.Drawing.Image orgImg = System.Drawing.Image.FromFile(img);
-
+            using (System.Drawing.Image orgImg = System.Drawing.Image.FromFile(img))
+            {
             imgWidth = orgImg.Width;
             imgHeight = orgImg.Height;
 
             maxNewHeight = (int)((float)resizeThumbnailWidth * (float)imgHeight / (float)imgWidth);
 
             HttpContext.Current.Response.ContentType = "image/jpeg";
-            System.Drawing.Image myImg = ImageResizer(orgImg, resizeThumbnailWidth, maxNewHeight);
-            myImg.Save(HttpContext.Current.Response.OutputStream, ImageFormat.Jpeg);
-            orgImg.Dispose();
+            using (System.Drawing.Image myImg = ImageResizer(orgImg, resizeThumbnailWidth, maxNewHeight))
+                myImg.Save(HttpContext.Current.Response.OutputStream, ImageFormat.Jpeg);
+            }
         }
         else
         {
@@ -130,7 +132,7 @@ public partial class render : System.Web.UI.Page
             {
                 HttpContext.Current.Response.WriteFile(img);
             }
-            catch { }
+            catch { throw; }
         }
     }
 
@@ -152,9 +154,31 @@ public partial class render : System.Web.UI.Page
 
 
             objGraphics.DrawImage(origImage, 0, 0, intNewWidth, intNewHeight);
+            objGraphics.Dispose();
 
             return objImage;
 
         }
 
+    // True when file is, or lies inside, one of the paths (';' between them) that a collection's config names under element.
+    private static bool isCollectionPath(string file, string element)
+    {
+        string appDir = HttpContext.Current.Server.MapPath("collections.aspx");
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "collections.aspx"));
+        string full = System.IO.Path.GetFullPath(file);
+        foreach (string collectionDir in System.IO.Directory.GetDirectories(appDir + "\\collections"))
+        {
+            string collectionName = System.IO.Path.GetFileName(collectionDir);
+            System.Xml.XmlDocument xml = new System.Xml.XmlDocument();
+            xml.Load(appDir + "\\collections\\" + collectionName + "\\config_" + collectionName + ".xml");
+            foreach (string path in xml.SelectSingleNode("/collection/" + element).InnerText.Split(';'))
+            {
+                if (path == "") continue;
+                string folder = System.IO.Path.GetFullPath(path).TrimEnd(System.IO.Path.DirectorySeparatorChar);
+                if (full.Equals(folder, StringComparison.OrdinalIgnoreCase) || full.StartsWith(folder + System.IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
+                    return true;
+            }
+        }
+        return false;
+    }
 }

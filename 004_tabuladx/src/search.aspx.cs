@@ -31,17 +31,17 @@ public partial class search : System.Web.UI.Page {
     
     private int hitcount = 0;
     private int resultstart = 1;
-    private int resultend = resultsPerPage;
+    private int resultend;
     private static Analyzer analyzer = new StandardAnalyzer();
 
-    private static string xslFile = "";
-    private static string indexDirectory = "";
-    private static string thumbNailsString = "";
-    private static bool thumbNailsBool = false;
-    private static bool isTrial = true;
-    private static string logo = "";
-    private static string collectiondescription = "";
-    private static int resultsPerPage = 10;
+    private string xslFile = "";
+    private string indexDirectory = "";
+    private string thumbNailsString = "";
+    private bool thumbNailsBool = false;
+    private bool isTrial = true;
+    private string logo = "";
+    private string collectiondescription = "";
+    private int resultsPerPage = 10;
     private static int generatedTitleLength = 50;
     private static int highlightMaxDocBytesToAnalyze = 100000;
     private static int highlightNumFragments = 2;
@@ -49,9 +49,9 @@ public partial class search : System.Web.UI.Page {
     private static int highlightLength = 200;
     private static string defaultOperator = "";
     private static bool searchall = true;
-    private static string sortOrder = "";
-    private static string sortType = "";
-    private static string sortAsc = "";
+    private string sortOrder = "";
+    private string sortType = "";
+    private string sortAsc = "";
 
     protected void Page_Load(object sender, EventArgs e) {
         string resultString;
@@ -134,7 +134,7 @@ public partial class search : System.Web.UI.Page {
 
             if (collectionlist == null)
             {
-                if (Request["indexDirectory"] != null)
+                if (Request["indexDirectory"] != null && isInCollectionsDir(Request["indexdirectory"]))
                     indexDirectory = Request["indexdirectory"];
             }
 
@@ -209,6 +209,7 @@ public partial class search : System.Web.UI.Page {
                 Response.Write("<FONT COLOR=red>Sorry, an error occurred whilst processing the query : " + HttpUtility.HtmlEncode(query) + "<BR><BR>Please check the query syntax.</FONT>");
                 Response.Write("<BR><BR>The technical errors are shown below which may be helpful to support staff : <BR>" + HttpUtility.HtmlEncode(ex.Message));
                 Response.Write("<BR>" + ex.StackTrace);
+                searcher.Close();
                 Response.End();
             }
             
@@ -291,13 +292,13 @@ public partial class search : System.Web.UI.Page {
 
         foreach (string key in Request.QueryString.AllKeys)
         {
-            if (key.ToString().IndexOf("add_") >= 0) resultString += "<" + key.ToString() + ">" + System.Security.SecurityElement.Escape(Request[key].ToString()) + "</" + key.ToString() + ">";
+            if (key.ToString().IndexOf("add_") >= 0) resultString += "<" + XmlConvert.EncodeLocalName(key.ToString()) + ">" + System.Security.SecurityElement.Escape(Request[key].ToString()) + "</" + XmlConvert.EncodeLocalName(key.ToString()) + ">";
         }
 
         
         resultString += "<logo>" + System.Security.SecurityElement.Escape(logo) + "</logo>";
         resultString += "<collectionid>" + System.Security.SecurityElement.Escape(collectionid) + "</collectionid>";
-        resultString += "<collectiondescription>" + collectiondescription +  "</collectiondescription>";
+        resultString += "<collectiondescription>" + System.Security.SecurityElement.Escape(collectiondescription) +  "</collectiondescription>";
 
         resultString += "<query>" + System.Security.SecurityElement.Escape(query)  + "</query>";
         resultString += "<resultfields>" + System.Security.SecurityElement.Escape(resultfields) + "</resultfields>";
@@ -321,6 +322,7 @@ public partial class search : System.Web.UI.Page {
             resultString += "<searchstatus>blank</searchstatus>";
             resultString += "</searchresults>";
             Response.Write(resultString);
+            searcher.Close();
             Response.End();
         }
 
@@ -329,6 +331,7 @@ public partial class search : System.Web.UI.Page {
             resultString += "<searchstatus>nomoreresults</searchstatus>";
             resultString += "</searchresults>";
             Response.Write(resultString);
+            searcher.Close();
             Response.End();
         }
 
@@ -364,14 +367,14 @@ public partial class search : System.Web.UI.Page {
                             else
                                 titleString = doc.Get("contents");
                         }
-                        resultString = resultString + "<" + resultfieldsArray[j] + ">" + titleString + "</"+resultfieldsArray[j]+">";
+                        resultString = resultString + "<" + resultfieldsArray[j] + ">" + System.Security.SecurityElement.Escape(titleString) + "</"+resultfieldsArray[j]+">";
 
                     }
                     else
                     {
                         string docValue = doc.Get(resultfieldsArray[j]);
                         if (docValue != "")
-                            resultString = resultString + "<" + resultfieldsArray[j] + ">" + docValue + "</" + resultfieldsArray[j] + ">";
+                            resultString = resultString + "<" + XmlConvert.EncodeLocalName(resultfieldsArray[j]) + ">" + System.Security.SecurityElement.Escape(docValue) + "</" + XmlConvert.EncodeLocalName(resultfieldsArray[j]) + ">";
                     }
                     
                     
@@ -523,6 +526,13 @@ public partial class search : System.Web.UI.Page {
         node = xml.SelectSingleNode("/tabuladx/defaultcollection");
         return node.InnerText;
     }
+    // True when folder lies inside the site's collections folder, where the collections keep their indexes.
+    private bool isInCollectionsDir(string folder)
+    {
+        string appDir = Server.MapPath("search.aspx");
+        appDir = appDir.Substring(0, appDir.IndexOf(System.IO.Path.DirectorySeparatorChar + "search.aspx"));
+        return System.IO.Path.GetFullPath(folder).StartsWith(System.IO.Path.GetFullPath(appDir + "\\collections\\"), StringComparison.OrdinalIgnoreCase);
+    }
     public static string stripSpecialXMLCharacters(string s)
     {
         if (s == "") return s;
@@ -575,7 +585,7 @@ public partial class search : System.Web.UI.Page {
     }
     public static string getAllCollections() {
 
-            string resultString = "<allcollections>Hello";
+            string resultString = "<allcollections>";
 
             string appDir = HttpContext.Current.Server.MapPath("collections.aspx");
             appDir = appDir.Substring(0, appDir.IndexOf("collections.aspx"));
@@ -601,7 +611,7 @@ public partial class search : System.Web.UI.Page {
                 xml = null;
 
                 resultString += "<value>" + collectionName + "</value>";
-                resultString += "<name>" + nodeName+ "</name></option>";
+                resultString += "<name>" + System.Security.SecurityElement.Escape(nodeName) + "</name></option>";
             }
 
             resultString += "</allcollections>";

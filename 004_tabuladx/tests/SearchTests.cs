@@ -27,9 +27,11 @@ public class SearchTests
     [Fact]
     public async Task Hits_highlights_titles_and_add_fields()
     {
-        var r = await Search("query=charlie&add_tag=x");
+        var r = await Search("query=charlie&add_tag=x&add_two%20words=y");
         Assert.Equal("2", r.Element("hits").Value);
         Assert.Equal("x", r.Element("search").Element("add_tag").Value);
+        Assert.Equal("y", r.Element("search").Element("add_two_x0020_words").Value);
+        Assert.Equal("2", (await Search("query=charlie&resultfields=path,%20title")).Element("hits").Value);
         Assert.All(r.Descendants("highlight"), h => Assert.Equal("charlie", h.Element("B").Value));
         var titles = r.Descendants("title").Select(t => t.Value).OrderBy(t => t).ToArray();
         Assert.Equal(new[] { "Alpha Doc", "charlie  echo foxtrot golf hotel india juliet kilo" }, titles);
@@ -43,6 +45,9 @@ public class SearchTests
         Assert.Equal(new[] { "3", "3", "3" }, new[] { r.Element("hits").Value, r.Element("search").Element("resultstart").Value, r.Element("search").Element("resultend").Value });
         Assert.Equal("3", r.Descendants("row").Single().Value);
         Assert.Equal(new[] { "a.pdf" }, Files(await Search("query=bravo+charlie")));
+        IndexerTests.Edit(IndexerTests.Config(site, id), "resultsperpage", "");
+        Assert.Equal("10", (await Search("query=alpha")).Element("search").Element("resultsperpage").Value);
+        IndexerTests.Edit(IndexerTests.Config(site, id), "resultsperpage", "10");
     }
 
     [Fact]
@@ -67,8 +72,9 @@ public class SearchTests
     public async Task Collection_list_with_the_default_collection()
     {
         IndexerTests.Edit(Path.Combine(site.SiteDir, "config", "tabuladx_config.xml"), "defaultcollection", id);
+        IndexerTests.Edit(IndexerTests.Config(site, id), "collectiondescription", "Sales & Marketing");
         var r = await IndexerTests.Search(site, "collectionlist=1&query=alpha");
-        Assert.Equal(id, r.Element("search").Element("collectionid").Value);
+        Assert.Equal((id, "Sales & Marketing"), (r.Element("search").Element("collectionid").Value, r.Element("search").Element("collectiondescription").Value));
         Assert.Contains(r.Element("allcollections").Elements("option"), o => o.Element("value").Value == id && o.Element("name").Value == "Collection " + id);
         Assert.Equal("1", r.Element("hits").Value);
     }

@@ -73,12 +73,12 @@ public class SiteTests
 
         Assert.Contains("Thumbnail Folder /nowhere Does Not Exist", Edit(id, "/nowhere"));
         Assert.Equal("Collection " + id, Config(id, "collectionname"));
-        string page = Edit(id, Path.Combine(dir, "thumbnails"), "/tmp\r\n/nowhere");
-        Assert.Contains("Cannot Access /nowhere", page);
+        string page = Edit(id, Path.Combine(dir, "thumbnails"), "/tmp\r\n/nowhere/O'Brien");
+        Assert.Contains("alert('Cannot Access /nowhere/O\\u0027Brien\\r\\n", page);
         Assert.Contains("Collection Updated", page);
-        Assert.Contains("<textarea name=\"folderPaths\" rows=\"3\" cols=\"60\">/tmp\n/nowhere</textarea>", page);
+        Assert.Contains("<textarea name=\"folderPaths\" rows=\"3\" cols=\"60\">/tmp\n/nowhere/O&#39;Brien</textarea>", page);
         Assert.Contains("name=\"thumbnails\" checked", page);
-        Assert.Equal(("Name " + id, "/tmp;/nowhere", "50", "20", "path", "a;b", "true", "false"),
+        Assert.Equal(("Name " + id, "/tmp;/nowhere/O'Brien", "50", "20", "path", "a;b", "true", "false"),
             (Config(id, "collectionname"), Config(id, "folderpaths"), Config(id, "indexbatchsize"), Config(id, "resultsperpage"), Config(id, "sortorder"), Config(id, "xmpfields"), Config(id, "thumbnails"), Config(id, "alwaysoptimize")));
         Assert.Contains(">Name " + id + " </a>", Get("collections.aspx"));
 
@@ -152,18 +152,24 @@ public class SiteTests
     [Fact]
     public void RenderServesTextPdfAndResizedImage()
     {
-        string txt = Path.Combine(Path.GetDirectoryName(f.SiteDir), "log.txt"), pdf = Path.ChangeExtension(txt, "pdf");
+        string id = Create(), dir = Path.Combine(f.SiteDir, "collections", id), docs = Path.Combine(Path.GetDirectoryName(f.SiteDir), "docs" + id);
+        string txt = Path.Combine(dir, "indexlog", "log.txt"), pdf = Path.Combine(docs, "a.pdf"), img = Path.Combine(dir, "thumbnails", "0.gif");
+        Directory.CreateDirectory(docs);
         File.WriteAllText(txt, "log line");
         File.WriteAllText(pdf, "%PDF-1.4");
+        File.Copy(Path.Combine(f.SiteDir, "img", "createnewcoll.gif"), img);
+        IndexerTests.Edit(IndexerTests.Config(f, id), "lastlogfile", txt, "folderpaths", "/nowhere;" + docs);
         var r = f.Client.GetAsync("render.aspx?txt=" + Uri.EscapeDataString(txt)).Result;
         Assert.Equal(("text/plain", "log line"), (r.Content.Headers.ContentType.MediaType, r.Content.ReadAsStringAsync().Result));
         r = f.Client.GetAsync("render.aspx?doc=" + Uri.EscapeDataString(pdf)).Result;
         Assert.Equal(("application/pdf", "%PDF-1.4"), (r.Content.Headers.ContentType.MediaType.ToLower(), r.Content.ReadAsStringAsync().Result));
-        r = f.Client.GetAsync("render.aspx?img=" + Uri.EscapeDataString(Path.Combine(f.SiteDir, "img", "createnewcoll.gif"))).Result;
+        r = f.Client.GetAsync("render.aspx?img=" + Uri.EscapeDataString(img)).Result;
         byte[] jpg = r.Content.ReadAsByteArrayAsync().Result;
         int sof = Enumerable.Range(0, jpg.Length - 9).First(i => jpg[i] == 0xFF && jpg[i + 1] == 0xC0);
         Assert.Equal(("image/jpeg", 16, 100), (r.Content.Headers.ContentType.MediaType, jpg[sof + 5] * 256 + jpg[sof + 6], jpg[sof + 7] * 256 + jpg[sof + 8]));
         Assert.Contains("Could not render /nowhere.gif", Get("render.aspx?img=/nowhere.gif"));
+        foreach (string kind in new[] { "txt", "doc" })
+            Assert.Contains("Could not render", Get("render.aspx?" + kind + "=" + Uri.EscapeDataString(Path.Combine(f.SiteDir, "web.config"))));
     }
 
     [Fact]

@@ -113,7 +113,9 @@ namespace tabuladx
          using (CryptoStream cs = new CryptoStream(ms, ict, CryptoStreamMode.Read))
          {
              byte[] rawData = new byte[data.Length];
-             int decryptedByteCount = cs.Read(rawData, 0, rawData.Length);
+             int decryptedByteCount = 0, readCount;
+             while ((readCount = cs.Read(rawData, decryptedByteCount, rawData.Length - decryptedByteCount)) > 0)
+                 decryptedByteCount += readCount;
 
              if (decryptedByteCount < rawData.Length)
              {
