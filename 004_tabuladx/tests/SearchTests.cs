@@ -32,6 +32,7 @@ public class SearchTests
         Assert.Equal("x", r.Element("search").Element("add_tag").Value);
         Assert.Equal("y", r.Element("search").Element("add_two_x0020_words").Value);
         Assert.Equal("2", (await Search("query=charlie&resultfields=path,%20title")).Element("hits").Value);
+        Assert.Equal("1", (await Search("query=alpha&indexdirectory=" + Uri.EscapeDataString(Path.GetTempPath()))).Element("hits").Value);
         Assert.All(r.Descendants("highlight"), h => Assert.Equal("charlie", h.Element("B").Value));
         var titles = r.Descendants("title").Select(t => t.Value).OrderBy(t => t).ToArray();
         Assert.Equal(new[] { "Alpha Doc", "charlie  echo foxtrot golf hotel india juliet kilo" }, titles);
