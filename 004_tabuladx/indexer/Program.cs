@@ -5,9 +5,9 @@ using System.IO;
 using System.Linq;
 using System.Xml;
 using System.Xml.Linq;
-using SearchBlackBox.Luca.Analysis.Standard;
-using SearchBlackBox.Luca.Documents;
-using SearchBlackBox.Luca.Index;
+using Lucene.Net.Analysis.Standard;
+using Lucene.Net.Documents;
+using Lucene.Net.Index;
 using UglyToad.PdfPig;
 using UglyToad.PdfPig.Content;
 

@@ -9,14 +9,14 @@ using System.Xml.XPath;
 using System.Xml;
 using System.Xml.Schema;
 
-using SearchBlackBox.Luca;
-using SearchBlackBox.Luca.Search;
-using SearchBlackBox.Luca.QueryParsers;
-using SearchBlackBox.Luca.Index;
-using SearchBlackBox.Luca.Analysis;
-using SearchBlackBox.Luca.Analysis.Standard;
-using SearchBlackBox.Luca.Util;
-using SearchBlackBox.Luca.Documents;
+using Lucene.Net;
+using Lucene.Net.Search;
+using Lucene.Net.QueryParsers;
+using Lucene.Net.Index;
+using Lucene.Net.Analysis;
+using Lucene.Net.Analysis.Standard;
+using Lucene.Net.Util;
+using Lucene.Net.Documents;
 
 public partial class editcollection : System.Web.UI.Page
 {

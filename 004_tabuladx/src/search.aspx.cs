@@ -8,13 +8,13 @@ using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using System.Xml;
 
-using SearchBlackBox.Luca.Analysis;
-using SearchBlackBox.Luca.Analysis.Standard;
-using SearchBlackBox.Luca.Documents;
-using SearchBlackBox.Luca.Index;
-using SearchBlackBox.Luca.QueryParsers;
-using SearchBlackBox.Luca.Search;
-using SearchBlackBox.Luca.Search.Highlight;
+using Lucene.Net.Analysis;
+using Lucene.Net.Analysis.Standard;
+using Lucene.Net.Documents;
+using Lucene.Net.Index;
+using Lucene.Net.QueryParsers;
+using Lucene.Net.Search;
+using Lucene.Net.Search.Highlight;
 using System.Text;
 
 public partial class search : System.Web.UI.Page {
@@ -186,7 +186,7 @@ public partial class search : System.Web.UI.Page {
 
 
         Hits hits = null;
-        SearchBlackBox.Luca.Search.Query Pquery = null; 
+        Lucene.Net.Search.Query Pquery = null; 
         IndexSearcher searcher = new IndexSearcher(indexDirectory); 
 
         if (query != "")

@@ -1,10 +1,12 @@
-// Stand-in for the old SearchBlackBox.Luca search library: the members the site and the indexer call,
-// each handing the work on to Lucene.Net 4.8.
+// Stand-in for the older Lucene.Net API (an index opened by its folder path, Hits, Field.Index), which no
+// served package has: the members the site and the indexer call, each handing the work on to Lucene.Net 4.8.
+// The 4.8 assemblies come in under the alias Lucene48 and stay out of the callers' compile.
+extern alias Lucene48;
 using System.IO;
-using L = Lucene.Net;
-using V = Lucene.Net.Util.LuceneVersion;
+using L = Lucene48::Lucene.Net;
+using V = Lucene48::Lucene.Net.Util.LuceneVersion;
 
-namespace SearchBlackBox.Luca.Util
+namespace Lucene.Net.Util
 {
     public static class Folder
     {
@@ -12,17 +14,17 @@ namespace SearchBlackBox.Luca.Util
     }
 }
 
-namespace SearchBlackBox.Luca.Analysis
+namespace Lucene.Net.Analysis
 {
     public class Analyzer
     {
         internal L.Analysis.Analyzer a;
         public TokenStream TokenStream(string field, TextReader reader) { return new TokenStream { s = a.GetTokenStream(field, reader) }; }
     }
-    public class TokenStream { internal L.Analysis.TokenStream s; }
+    public sealed class TokenStream { internal L.Analysis.TokenStream s; }
 }
 
-namespace SearchBlackBox.Luca.Analysis.Standard
+namespace Lucene.Net.Analysis.Standard
 {
     public class StandardAnalyzer : Analyzer
     {
@@ -30,7 +32,7 @@ namespace SearchBlackBox.Luca.Analysis.Standard
     }
 }
 
-namespace SearchBlackBox.Luca.Documents
+namespace Lucene.Net.Documents
 {
     public class Document
     {
@@ -53,11 +55,11 @@ namespace SearchBlackBox.Luca.Documents
     }
 }
 
-namespace SearchBlackBox.Luca.Index
+namespace Lucene.Net.Index
 {
-    using SearchBlackBox.Luca.Analysis;
-    using SearchBlackBox.Luca.Documents;
-    using SearchBlackBox.Luca.Util;
+    using Lucene.Net.Analysis;
+    using Lucene.Net.Documents;
+    using Lucene.Net.Util;
 
     public class IndexWriter
     {
@@ -83,11 +85,11 @@ namespace SearchBlackBox.Luca.Index
     }
 }
 
-namespace SearchBlackBox.Luca.QueryParsers
+namespace Lucene.Net.QueryParsers
 {
-    using SearchBlackBox.Luca.Analysis;
-    using SearchBlackBox.Luca.Search;
-    using C = Lucene.Net.QueryParsers.Classic;
+    using Lucene.Net.Analysis;
+    using Lucene.Net.Search;
+    using C = Lucene48::Lucene.Net.QueryParsers.Classic;
 
     public class QueryParser
     {
@@ -99,10 +101,10 @@ namespace SearchBlackBox.Luca.QueryParsers
     }
 }
 
-namespace SearchBlackBox.Luca.Search
+namespace Lucene.Net.Search
 {
-    using SearchBlackBox.Luca.Documents;
-    using SearchBlackBox.Luca.Index;
+    using Lucene.Net.Documents;
+    using Lucene.Net.Index;
 
     public class Query { internal L.Search.Query q; }
 
@@ -144,10 +146,10 @@ namespace SearchBlackBox.Luca.Search
     }
 }
 
-namespace SearchBlackBox.Luca.Search.Highlight
+namespace Lucene.Net.Search.Highlight
 {
-    using SearchBlackBox.Luca.Analysis;
-    using H = Lucene.Net.Search.Highlight;
+    using Lucene.Net.Analysis;
+    using H = Lucene48::Lucene.Net.Search.Highlight;
 
     public class QueryScorer { internal H.QueryScorer s; public QueryScorer(Query query) { s = new H.QueryScorer(query.q); } }
     public class SimpleFragmenter { internal H.SimpleFragmenter f; public SimpleFragmenter(int size) { f = new H.SimpleFragmenter(size); } }
