@@ -71,8 +71,6 @@ Public Class Userproperty
     End Sub
 
     Function GetValue(ByVal UserID As Integer, ByVal UserProperty As String) As DataTable
-        Dim proc As String
-        proc = ""
         Dim prms(2) As SqlParameter
         prms(0) = New SqlParameter("@AccountID", UserID)
         prms(1) = New SqlParameter("@Property", UserProperty)
@@ -83,8 +81,6 @@ Public Class Userproperty
             Else
                 Return Nothing
             End If
-        Catch
-            Throw
         Finally
             m_Connection.Close()
         End Try
