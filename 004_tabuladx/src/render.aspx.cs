@@ -128,11 +128,7 @@ public partial class render : System.Web.UI.Page
         {
 
             HttpContext.Current.Response.ContentType = "image/jpeg";
-            try
-            {
-                HttpContext.Current.Response.WriteFile(img);
-            }
-            catch { throw; }
+            HttpContext.Current.Response.WriteFile(img);
         }
     }
 

@@ -617,7 +617,4 @@ public partial class search : System.Web.UI.Page {
             resultString += "</allcollections>";
             return resultString;
     }
-    public search(){
-        
-    }
 }
